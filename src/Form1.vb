@@ -374,7 +374,7 @@ Public Class Form1
                 End If
 
                 If reader.NodeType = Xml.XmlNodeType.Element And reader.Name = "Start" Then
-                    sWriter.WriteLine("<" & reader.Name & ">")
+                    sWriter.Write("<" & reader.Name & ">")
                     reader.Read()
                     dsetl = reader.Value
                     sWriter.Write(reader.Value)

@@ -90,6 +90,20 @@ Public Class Form1Tests
     End Sub
 
     <Fact>
+    Public Sub MergedStartIsExportedAsTheFirstCells()
+        File.WriteAllText("out.xml", Existing)
+        Merge()
+        Merge()
+
+        Assert.Contains("<Start>2004-05-06</Start>", File.ReadAllText("out.xml"))
+        CallForm("PerseXml", "out.xml", "")
+        Dim rows() As String = File.ReadAllLines(Field("tempfln"))
+        Assert.StartsWith("""2004"",", rows(0))
+        Assert.StartsWith("""05"",", rows(1))
+        Assert.StartsWith("""06"",", rows(2))
+    End Sub
+
+    <Fact>
     Public Sub RefusesProtectedOrOtherVersionFilesAndShortCsv()
         File.WriteAllText("out.xml", Existing.Replace("</Update>", "</Update><Complete>true</Complete>"))
         Assert.Equal(1, Merge())
