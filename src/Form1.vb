@@ -342,7 +342,7 @@ Public Class Form1
                         End If
 
                         If reader.NodeType = Xml.XmlNodeType.Text Then
-                            sWriter.Write(reader.Value)
+                            sWriter.Write(System.Security.SecurityElement.Escape(reader.Value))
                         End If
 
                         If reader.NodeType = Xml.XmlNodeType.EndElement Then
@@ -362,7 +362,7 @@ Public Class Form1
                         End If
 
                         If reader.NodeType = Xml.XmlNodeType.Text Then
-                            sWriter.Write(reader.Value)
+                            sWriter.Write(System.Security.SecurityElement.Escape(reader.Value))
                         End If
 
                         If reader.NodeType = Xml.XmlNodeType.EndElement Then
@@ -592,9 +592,9 @@ Public Class Form1
             If (Not reader Is Nothing) Then
                 reader.Close()
             End If
+            sWriter.Close()
+            FileClose(1)
         End Try
-        sWriter.Close()
-        FileClose(1)
     End Function
 
     ''' <summary>
@@ -727,25 +727,25 @@ Public Class Form1
             If stype(k) = "Event" Then
                 sw.WriteLine(" <" & "EventItem>")
                 sw.WriteLine("  <Index>" & str2 & "</Index>")
-                sw.WriteLine("  <Name>" & svalue(k) & "</Name>")
+                sw.WriteLine("  <Name>" & System.Security.SecurityElement.Escape(svalue(k)) & "</Name>")
                 If scom(k) <> "" Then
-                    sw.WriteLine("  <Comment>" & scom(k) & "</Comment>")
+                    sw.WriteLine("  <Comment>" & System.Security.SecurityElement.Escape(scom(k)) & "</Comment>")
                 End If
                 sw.WriteLine(" </EventItem>")
             ElseIf stype(k) = "Image" Then
                 sw.WriteLine(" <" & "ImageItem>")
                 sw.WriteLine("  <Index>" & str2 & "</Index>")
-                sw.WriteLine("  <Name>" & svalue(k) & "</Name>")
+                sw.WriteLine("  <Name>" & System.Security.SecurityElement.Escape(svalue(k)) & "</Name>")
                 If scom(k) <> "" Then
-                    sw.WriteLine("  <Comment>" & scom(k) & "</Comment>")
+                    sw.WriteLine("  <Comment>" & System.Security.SecurityElement.Escape(scom(k)) & "</Comment>")
                 End If
                 sw.WriteLine(" </ImageItem>")
             ElseIf stype(k) = "Sound" Then
                 sw.WriteLine(" <" & "SoundItem>")
                 sw.WriteLine("  <Index>" & str2 & "</Index>")
-                sw.WriteLine("  <Name>" & svalue(k) & "</Name>")
+                sw.WriteLine("  <Name>" & System.Security.SecurityElement.Escape(svalue(k)) & "</Name>")
                 If scom(k) <> "" Then
-                    sw.WriteLine("  <Comment>" & scom(k) & "</Comment>")
+                    sw.WriteLine("  <Comment>" & System.Security.SecurityElement.Escape(scom(k)) & "</Comment>")
                 End If
                 sw.WriteLine(" </SoundItem>")
             Else
@@ -753,10 +753,10 @@ Public Class Form1
                 ' becomes a DataItem with that text in <Unit>.
                 sw.WriteLine(" <" & "DataItem>")
                 sw.WriteLine("  <Index>" & str2 & "</Index>")
-                sw.WriteLine("  <Name>" & svalue(k) & "</Name>")
-                sw.WriteLine("  <Unit>" & stype(k) & "</Unit>")
+                sw.WriteLine("  <Name>" & System.Security.SecurityElement.Escape(svalue(k)) & "</Name>")
+                sw.WriteLine("  <Unit>" & System.Security.SecurityElement.Escape(stype(k)) & "</Unit>")
                 If scom(k) <> "" Then
-                    sw.WriteLine("  <Comment>" & scom(k) & "</Comment>")
+                    sw.WriteLine("  <Comment>" & System.Security.SecurityElement.Escape(scom(k)) & "</Comment>")
                 End If
                 sw.WriteLine(" </DataItem>")
             End If
@@ -782,11 +782,11 @@ Public Class Form1
                     ' Index, which PerseXml reads back as "*" for Event items.
                     If r(k) <> "*" Then
                         If stype(k - 1) = "Image" Then
-                            sw.WriteLine("    <Image><Link><URI>" & r(k) & "</URI></Link></Image>")
+                            sw.WriteLine("    <Image><Link><URI>" & System.Security.SecurityElement.Escape(r(k)) & "</URI></Link></Image>")
                         ElseIf stype(k - 1) = "Sound" Then
-                            sw.WriteLine("    <Sound><Link><URI>" & r(k) & "</URI></Link></Sound>")
+                            sw.WriteLine("    <Sound><Link><URI>" & System.Security.SecurityElement.Escape(r(k)) & "</URI></Link></Sound>")
                         Else
-                            sw.WriteLine("    <Value>" & r(k) & "</Value>")
+                            sw.WriteLine("    <Value>" & System.Security.SecurityElement.Escape(r(k)) & "</Value>")
                         End If
 
                     End If

@@ -7,12 +7,12 @@ Public Class Form1Tests
     Implements IDisposable
 
     Const Csv As String = "2003,Temp,Rain,Img,Snd" & vbLf & "1,C,Event,Image,Sound" & vbLf & _
-        "10,air temp,,," & vbLf & "0,12.5,*,a.jpg," & vbLf & "1,13,,,b.wav" & vbLf
+        "10,air <1m> & shade,,," & vbLf & "0,12.5,*,a.jpg," & vbLf & "1,13,,,b.wav" & vbLf
 
     Const Existing As String = "<?xml version=""1.0"" encoding=""UTF-8""?>" & _
         "<BIX-pp xmlns=""http://schemas.example/BIX-pp/XMLSchema""><Version>2.0</Version>" & _
         "<Create>2004-05-06T00:00:00+09:00</Create><Update>2004-05-06T00:00:00+09:00</Update>" & _
-        "<Producer><Name>Ann</Name></Producer><Cultivation><Plant><Name>Rice</Name></Plant></Cultivation>" & _
+        "<Producer><Name>Ann &amp; Bob</Name></Producer><Cultivation><Plant><Name>Rice</Name></Plant></Cultivation>" & _
         "<Start>2004-05-06</Start><RecordingDefinition><DataItem><Index>1</Index><Name>Old</Name>" & _
         "<Unit>mm</Unit></DataItem></RecordingDefinition><RecordSet><Record><Days>0</Days><Item>" & _
         "<Index>1</Index><Value>7</Value></Item></Record></RecordSet></BIX-pp>"
@@ -63,7 +63,7 @@ Public Class Form1Tests
         Assert.Contains("<Version>2.0</Version>", xml)
         Assert.Contains("<PlantingType>unknown</PlantingType>", xml)
         Assert.Contains("<Start>2003-01-10</Start>", xml)
-        Assert.Matches("<DataItem>\s*<Index>1</Index>\s*<Name>Temp</Name>\s*<Unit>C</Unit>\s*<Comment>air temp</Comment>", xml)
+        Assert.Matches("<DataItem>\s*<Index>1</Index>\s*<Name>Temp</Name>\s*<Unit>C</Unit>\s*<Comment>air &lt;1m&gt; &amp; shade</Comment>", xml)
         Assert.Matches("<EventItem>\s*<Index>2</Index>[\s\S]*<ImageItem>\s*<Index>3</Index>[\s\S]*<SoundItem>\s*<Index>4</Index>", xml)
         Assert.Matches("<Days>0</Days>\s*<Item>\s*<Index>1</Index>\s*<Value>12.5</Value>\s*</Item>\s*<Item>\s*<Index>2</Index>\s*</Item>\s*<Item>\s*<Index>3</Index>\s*<Image><Link><URI>a.jpg</URI>", xml)
         Assert.Matches("<Days>1</Days>\s*<Item>\s*<Index>1</Index>\s*<Value>13</Value>\s*</Item>\s*<Item>\s*<Index>4</Index>\s*<Sound><Link><URI>b.wav</URI>", xml)
@@ -80,7 +80,7 @@ Public Class Form1Tests
 
         Dim xml As String = File.ReadAllText("out.xml")
         Assert.Contains("<Create>2004-05-06T00:00:00+09:00</Create>", xml)
-        Assert.Matches("<Producer>\s*<Name>Ann</Name>", xml)
+        Assert.Matches("<Producer>\s*<Name>Ann &amp; Bob</Name>", xml)
         Assert.Matches("<Cultivation>\s*<Plant><Name>Rice</Name>", xml)
         Assert.Contains("2004-05-06</Start>", xml)
         Assert.Contains("<Name>Temp</Name>", xml)
@@ -125,7 +125,7 @@ Public Class Form1Tests
         Assert.Equal(New String() {
             """2003"",""Temp"",""Rain"",""Img"",""Snd""",
             """01"",""C"",""Event"",""Image"",""Sound""",
-            """10"",""air temp"","""","""",""""",
+            """10"",""air <1m> & shade"","""","""",""""",
             """0"",""12.5"",""*"",""a.jpg"",""""",
             """1"",""13"","""","""",""b.wav"""}, File.ReadAllLines(Field("tempfln")))
     End Sub
