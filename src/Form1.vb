@@ -4,7 +4,6 @@ Public Class Form1
 
     Private textreader As System.Xml.XmlTextReader = Nothing
     Private reader As System.Xml.XmlValidatingReader = Nothing
-    Dim Fdes As System.IO.File
     ''' <summary>
     ''' Taken once per form, so every conversion in a session reuses the same temp names, e.g.
     ''' "_BIXpp-140509.tmp" at 14:05:09. All names are relative and resolve against the current
