@@ -215,7 +215,6 @@ Public Class Form1
 
         sf = File.CreateText(fln)
 
-        sr = Nothing
         sf.WriteLine("<?xml version=""1.0"" encoding=""UTF-8""?>")
         sf.WriteLine("<" & "BIX-pp xmlns=""http://schemas.example/BIX-pp/XMLSchema"" xmlns:xsi=""http://www.w3.org/2001/XMLSchema-instance"" xsi:schemaLocation=""http://schemas.example/BIX-pp/XMLSchema http://schemas.example/BIX-pp/XMLSchema/BIX-pp.xsd"">")
 
@@ -717,12 +716,9 @@ Public Class Form1
 
         sw.WriteLine("<" & "RecordingDefinition>")
         For k As Integer = 0 To i - 1
-            Dim kk As Integer
-            kk = k + 1
-
             ' Indexes are 1-based and equal the CSV column number, matching k in the record loop
             ' below.
-            Dim str2 As String = kk.ToString()
+            Dim str2 As String = (k + 1).ToString()
             If stype(k) = "Event" Then
                 sw.WriteLine(" <" & "EventItem>")
                 sw.WriteLine("  <Index>" & str2 & "</Index>")
@@ -773,10 +769,8 @@ Public Class Form1
                 ' Fields missing from a short row are Nothing, which VB string comparison treats
                 ' like "". Those items and empty cells produce no <Item>.
                 If r(k) <> "" Then
-                    Dim kk As String
-                    kk = k.ToString()
                     sw.WriteLine("  <" & "Item>")
-                    sw.WriteLine("   <Index>" & kk & "</Index>")
+                    sw.WriteLine("   <Index>" & k.ToString() & "</Index>")
                     ' "*" marks an event that occurred. It is written as an <Item> with only its
                     ' Index, which PerseXml reads back as "*" for Event items.
                     If r(k) <> "*" Then
